@@ -344,7 +344,7 @@ Public Class FrmArticuloEnVentas
             lblEstado.Text = $"{Cls.Facturas.Count} ventas {If(rbConciliado.Checked, "CONCILIADO", "PRUEBA")} " &
                              $"desde el {dtpDesde.Value.Date:d}: {unidades} unidades disponibles para " &
                              $"devolver ({sw.Elapsed.TotalSeconds:0.0} seg)."
-            If prioridad <> ClsDisponibleDevolucion.PrioridadFactura.NoAgregar Then
+            If prioridad <> ClsDisponibleDevolucion.PrioridadFactura.Elegir Then
                 lblEstado.Text &= " Al escanear un código, cada unidad va sola a " &
                                   ClsDisponibleDevolucion.PrioridadTexto(prioridad) & "."
             End If
@@ -472,7 +472,7 @@ Public Class FrmArticuloEnVentas
             ElseIf encontrada.Count = 0 Then
                 Avisar("La unidad " & idUnidad & " no se puede devolver: " & lineas(0).MotivoTexto & ".")
             End If
-        ElseIf agregarSiEsUnaUnidad AndAlso prioridad <> ClsDisponibleDevolucion.PrioridadFactura.NoAgregar AndAlso
+        ElseIf agregarSiEsUnaUnidad AndAlso prioridad <> ClsDisponibleDevolucion.PrioridadFactura.Elegir AndAlso
            Cls.EsCodigo(ultimaBusqueda) Then
             ' Un código: va solo a la factura que toca según la prioridad configurada.
             AgregarPorCodigo(ultimaBusqueda)
