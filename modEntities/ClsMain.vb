@@ -55,6 +55,12 @@ Public Class ClsMain
         Return Leer(Of T)(getConn, "SELECT * FROM " & tabla & " WHERE id = @p0", id).FirstOrDefault()
     End Function
 
+    ''' <summary>Lo que no se cargó todavía se lee la primera vez que se pide.</summary>
+    Public Shared Function SiFalta(Of T As Class)(ByRef campo As T, leer As Func(Of T)) As T
+        If campo Is Nothing Then campo = leer()
+        Return campo
+    End Function
+
     ''' <summary>Ejecuta una instrucción y devuelve el id que generó, si insertó.</summary>
     Public Shared Function Ejecutar(sql As String, ParamArray valores() As Object) As Integer
         Using cmd As MySqlCommand = Comando(getConn, sql, valores)

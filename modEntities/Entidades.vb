@@ -32,8 +32,7 @@ Public Class producto_stk
     Private _Producto As producto
     Public Property Producto As producto
         Get
-            If _Producto Is Nothing Then _Producto = ClsMain.LeerId(Of producto)("producto", producto_id)
-            Return _Producto
+            Return ClsMain.SiFalta(_Producto, Function() ClsMain.LeerId(Of producto)("producto", producto_id))
         End Get
         Set(value As producto)
             _Producto = value
@@ -55,8 +54,7 @@ Public Class factura
     Private _lineas As List(Of factura_linea)
     Public Property lst_FacturaLinea As List(Of factura_linea)
         Get
-            If _lineas Is Nothing Then _lineas = factura_linea.FillListByFacturaIDS(New List(Of Integer) From {id}, ClsMain.getConn)
-            Return _lineas
+            Return ClsMain.SiFalta(_lineas, Function() factura_linea.FillListByFacturaIDS(New List(Of Integer) From {id}, ClsMain.getConn))
         End Get
         Set(value As List(Of factura_linea))
             _lineas = value
@@ -66,16 +64,14 @@ Public Class factura
     Private _pagos As List(Of pago)
     Public ReadOnly Property lst_Pago As List(Of pago)
         Get
-            If _pagos Is Nothing Then _pagos = ClsMain.Leer(Of pago)(ClsMain.getConn, "SELECT * FROM pago WHERE factura_id = @p0", id)
-            Return _pagos
+            Return ClsMain.SiFalta(_pagos, Function() ClsMain.Leer(Of pago)(ClsMain.getConn, "SELECT * FROM pago WHERE factura_id = @p0", id))
         End Get
     End Property
 
     Private _impuestos As List(Of factura_impuesto)
     Public ReadOnly Property lst_FacturaImpuesto As List(Of factura_impuesto)
         Get
-            If _impuestos Is Nothing Then _impuestos = ClsMain.Leer(Of factura_impuesto)(ClsMain.getConn, "SELECT * FROM factura_impuesto WHERE factura_id = @p0", id)
-            Return _impuestos
+            Return ClsMain.SiFalta(_impuestos, Function() ClsMain.Leer(Of factura_impuesto)(ClsMain.getConn, "SELECT * FROM factura_impuesto WHERE factura_id = @p0", id))
         End Get
     End Property
 
@@ -152,8 +148,7 @@ Public Class factura_linea
     Private _Factura As factura
     Public Property Factura As factura
         Get
-            If _Factura Is Nothing Then _Factura = factura.GetById(factura_id)
-            Return _Factura
+            Return ClsMain.SiFalta(_Factura, Function() factura.GetById(factura_id))
         End Get
         Set(value As factura)
             _Factura = value
@@ -163,8 +158,7 @@ Public Class factura_linea
     Private _Producto As producto
     Public Property Producto As producto
         Get
-            If _Producto Is Nothing AndAlso producto_id > 0 Then _Producto = ClsMain.LeerId(Of producto)("producto", producto_id)
-            Return _Producto
+            Return ClsMain.SiFalta(_Producto, Function() If(producto_id > 0, ClsMain.LeerId(Of producto)("producto", producto_id), Nothing))
         End Get
         Set(value As producto)
             _Producto = value
@@ -174,8 +168,7 @@ Public Class factura_linea
     Private _Producto_stk As producto_stk
     Public Property Producto_stk As producto_stk
         Get
-            If _Producto_stk Is Nothing AndAlso producto_stk_id > 0 Then _Producto_stk = ClsMain.LeerId(Of producto_stk)("producto_stk", producto_stk_id)
-            Return _Producto_stk
+            Return ClsMain.SiFalta(_Producto_stk, Function() If(producto_stk_id > 0, ClsMain.LeerId(Of producto_stk)("producto_stk", producto_stk_id), Nothing))
         End Get
         Set(value As producto_stk)
             _Producto_stk = value
@@ -186,8 +179,7 @@ Public Class factura_linea
     ''' <summary>Las líneas de NC que la devolvieron.</summary>
     Public Property lst_CredDeb As List(Of cred_deb)
         Get
-            If _CredDeb Is Nothing Then _CredDeb = ClsMain.Leer(Of cred_deb)(ClsMain.getConn, "SELECT * FROM cred_deb WHERE factura_linea_id = @p0", id)
-            Return _CredDeb
+            Return ClsMain.SiFalta(_CredDeb, Function() ClsMain.Leer(Of cred_deb)(ClsMain.getConn, "SELECT * FROM cred_deb WHERE factura_linea_id = @p0", id))
         End Get
         Set(value As List(Of cred_deb))
             _CredDeb = value
@@ -197,8 +189,7 @@ Public Class factura_linea
     Private _RemitoLinea As List(Of remito_linea)
     Public Property lst_Remito_Linea As List(Of remito_linea)
         Get
-            If _RemitoLinea Is Nothing Then _RemitoLinea = ClsMain.Leer(Of remito_linea)(ClsMain.getConn, remito_linea.Consulta & "rl.factura_linea_id = @p0", id)
-            Return _RemitoLinea
+            Return ClsMain.SiFalta(_RemitoLinea, Function() ClsMain.Leer(Of remito_linea)(ClsMain.getConn, remito_linea.Consulta & "rl.factura_linea_id = @p0", id))
         End Get
         Set(value As List(Of remito_linea))
             _RemitoLinea = value
@@ -208,8 +199,7 @@ Public Class factura_linea
     Private _OrdenEntregaLinea As List(Of orden_entrega_linea)
     Public Property lst_OrdenEntregaLinea As List(Of orden_entrega_linea)
         Get
-            If _OrdenEntregaLinea Is Nothing Then _OrdenEntregaLinea = ClsMain.Leer(Of orden_entrega_linea)(ClsMain.getConn, "SELECT * FROM orden_entrega_linea WHERE factura_linea_id = @p0", id)
-            Return _OrdenEntregaLinea
+            Return ClsMain.SiFalta(_OrdenEntregaLinea, Function() ClsMain.Leer(Of orden_entrega_linea)(ClsMain.getConn, "SELECT * FROM orden_entrega_linea WHERE factura_linea_id = @p0", id))
         End Get
         Set(value As List(Of orden_entrega_linea))
             _OrdenEntregaLinea = value
@@ -256,8 +246,7 @@ Public Class cred_deb
     Private _linea As factura_linea
     Public Property Cred_Deb_Linea As factura_linea
         Get
-            If _linea Is Nothing Then _linea = ClsMain.LeerId(Of factura_linea)("factura_linea", cred_deb_linea_id)
-            Return _linea
+            Return ClsMain.SiFalta(_linea, Function() ClsMain.LeerId(Of factura_linea)("factura_linea", cred_deb_linea_id))
         End Get
         Set(value As factura_linea)
             _linea = value
@@ -316,8 +305,7 @@ Public Class pago
     Private _Forma_pago As forma_pago
     Public ReadOnly Property Forma_pago As forma_pago
         Get
-            If _Forma_pago Is Nothing Then _Forma_pago = ClsMain.LeerId(Of forma_pago)("forma_pago", forma_pago_id)
-            Return _Forma_pago
+            Return ClsMain.SiFalta(_Forma_pago, Function() ClsMain.LeerId(Of forma_pago)("forma_pago", forma_pago_id))
         End Get
     End Property
 End Class
@@ -402,8 +390,7 @@ Public Class ClsEnumerados
     Private _planes As List(Of plan_financiacion)
     Public ReadOnly Property lst_PlanesFinanciacion As List(Of plan_financiacion)
         Get
-            If _planes Is Nothing Then _planes = ClsMain.Leer(Of plan_financiacion)(ClsMain.getConn, "SELECT * FROM plan_financiacion")
-            Return _planes
+            Return ClsMain.SiFalta(_planes, Function() ClsMain.Leer(Of plan_financiacion)(ClsMain.getConn, "SELECT * FROM plan_financiacion"))
         End Get
     End Property
 End Class
