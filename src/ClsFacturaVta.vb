@@ -68,7 +68,7 @@ Public Class ClsFacturaVta
                 ClsMain.Ejecutar("INSERT INTO cred_deb (factura_linea_id, cred_deb_linea_id) VALUES (@p0, @p1)", vendidas(i).id, l.id)
                 ClsMain.Ejecutar("UPDATE orden_entrega_linea SET anulada = 1 WHERE factura_linea_id = @p0 AND entregada = 0", vendidas(i).id)
             Next
-            If ctaCte Then AcreditarCtaCte(Math.Min(nc.v_TotalFactura, Factura.v_DeudaTotal))
+            If ctaCte Then AcreditarCtaCte(nc.v_TotalFactura)
             ClsMain.Transaccion.Commit()
         Catch
             ClsMain.Transaccion.Rollback()
@@ -79,10 +79,14 @@ Public Class ClsFacturaVta
         Return nc
     End Function
 
-    ''' <summary>Acredita el importe en la cuenta corriente, sobre las cuotas de la factura de la primera a la última.</summary>
+    ''' <summary>
+    ''' Acredita el importe en la cuenta corriente, hasta lo que se debe de la factura, sobre sus
+    ''' cuotas de la primera a la última.
+    ''' </summary>
     Private Sub AcreditarCtaCte(importe As Decimal)
-        Dim cuotas = libro_diario.FillListByCuotasCliente(ClsMain.getConn, Factura.entidad_id, Nothing, True, Factura.vNroComprobanteContable, Nothing, Factura.conciliado, Nothing, Nothing, 0, False, True).GroupBy(Function(x) x.cuota)
-        For Each cuota In cuotas
+        Dim asientos As List(Of libro_diario) = libro_diario.FillListByCuotasCliente(ClsMain.getConn, Factura.entidad_id, Nothing, True, Factura.vNroComprobanteContable, Nothing, Factura.conciliado, Nothing, Nothing, 0, False, True)
+        importe = Math.Min(importe, -asientos.Sum(Function(x) x.v_ImporteAcreedor))
+        For Each cuota In asientos.GroupBy(Function(x) x.cuota)
             If importe <= 0 Then Exit For
             Dim parte As Decimal = Math.Min(importe, -cuota.Sum(Function(x) x.v_ImporteAcreedor))
             If parte <= 0 Then Continue For
