@@ -60,14 +60,14 @@ Public Class ClsResumenDevolucion
                 ' by "P" instead of dividing by zero, and orders them after the products.
                 renglones.Add(New Renglon With {.Codigo = "", .Descripcion = "Promoción: " & (If(l.descripcion, "")).Trim, .Cantidad = 0D, .Importe = -Math.Abs(l.bonificacion)})
             ElseIf l.producto_stk_id > 0 OrElse l.producto_id > 0 Then
-                ' Quantity and net amount are made positive whatever sign the note stores. The
-                ' amount is price × quantity − bonificación, e.g. 3 × 10 − 5 = 25. Identical items
-                ' merge only when this amount per unit matches to two decimals.
+                ' Quantity, price × quantity and bonificación are made positive whatever sign the
+                ' note stores, and the amount is price × quantity − bonificación, e.g. 3 × 10 − 5 = 25.
+                ' Identical items merge only when this amount per unit matches to two decimals.
                 renglones.Add(New Renglon With {
                     .Codigo = (If(l.cod_bar, "")).Trim,
                     .Descripcion = (If(l.descripcion, "")).Trim,
                     .Cantidad = Math.Abs(l.cantidad),
-                    .Importe = Math.Abs(l.precio * l.cantidad - l.bonificacion)
+                    .Importe = Math.Abs(l.precio * l.cantidad) - Math.Abs(l.bonificacion)
                 })
             End If
         Next
@@ -93,11 +93,12 @@ Public Class ClsResumenDevolucion
     Public Sub Mostrar(owner As IWin32Window)
         ' With no notes there is nothing to show and no dialog opens.
         If NCs.Count = 0 Then Exit Sub
-        Dim frm As New modReportes.FrmConsultaReports
-        frm.Text = "Resumen de devolución - " & Cliente
-        frm.ReportViewer1.Report = ArmarReporte()
-        frm.ReportViewer1.RefreshReport()
-        frm.ShowDialog(owner)
+        Using frm As New modReportes.FrmConsultaReports
+            frm.Text = "Resumen de devolución - " & Cliente
+            frm.ReportViewer1.Report = ArmarReporte()
+            frm.ReportViewer1.RefreshReport()
+            frm.ShowDialog(owner)
+        End Using
     End Sub
 
     Private Function Filas() As List(Of FilaReporte)

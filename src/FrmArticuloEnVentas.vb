@@ -711,13 +711,14 @@ Public Class FrmArticuloEnVentas
         ' There is no dialog with 0 or 1 available. The answer is clamped to 0..Disponible, and a
         ' cancel gives 0, which callers treat as not added.
         If articulo.Disponible <= 1 Then Return articulo.Disponible
-        Dim frm As New FrmIngresar(
+        Using frm As New FrmIngresar(
             $"{articulo.Descripcion}{vbCrLf}Factura {articulo.FacturaNro}: se pueden devolver {articulo.Disponible} unidades. " &
             "¿Cuántas devuelve?",
             "Cantidad", articulo.Disponible.ToString(), "I"c, CDec(articulo.Disponible), True, False)
-        ClsEstilo.AplicarEstilo(frm, ClsVariablesSesion.Instancia)
-        If frm.ShowDialog(Me) <> DialogResult.OK Then Return 0
-        Return Math.Max(0, Math.Min(CInt(frm.Tag), articulo.Disponible))
+            ClsEstilo.AplicarEstilo(frm, ClsVariablesSesion.Instancia)
+            If frm.ShowDialog(Me) <> DialogResult.OK Then Return 0
+            Return Math.Max(0, Math.Min(CInt(frm.Tag), articulo.Disponible))
+        End Using
     End Function
 
     ' Agrega UNA fila a "Para devolver" preguntando la cantidad si tiene varias unidades.
@@ -1015,6 +1016,8 @@ Public Class FrmArticuloEnVentas
             Dim elegido = destino
             AddHandler item.Click, Sub() PasarAFactura(origen, elegido)
         Next
+        ' Once closed (and its click handled) the menu is released.
+        AddHandler menu.Closed, Sub() BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
         menu.Show(btnCambiarFactura, New Point(0, btnCambiarFactura.Height))
     End Sub
 
@@ -1031,13 +1034,14 @@ Public Class FrmArticuloEnVentas
         Dim cant = Math.Min(libresOrigen, libres)
         If cant <= 0 Then Return
         If cant > 1 Then
-            Dim frm As New FrmIngresar(
+            Using frm As New FrmIngresar(
                 $"{origen.Descripcion}{vbCrLf}Se pueden pasar hasta {cant} unidad(es) de la factura " &
                 $"{origen.FacturaNro} a la {f.FacturaNro}. ¿Cuántas?",
                 "Pasar a otra factura", cant.ToString(), "I"c, CDec(cant), True, False)
-            ClsEstilo.AplicarEstilo(frm, ClsVariablesSesion.Instancia)
-            If frm.ShowDialog(Me) <> DialogResult.OK Then Return
-            cant = Math.Max(0, Math.Min(CInt(frm.Tag), cant))
+                ClsEstilo.AplicarEstilo(frm, ClsVariablesSesion.Instancia)
+                If frm.ShowDialog(Me) <> DialogResult.OK Then Return
+                cant = Math.Max(0, Math.Min(CInt(frm.Tag), cant))
+            End Using
             If cant = 0 Then Return
         End If
         ' cant never exceeds the origin's unscanned units, so the origin keeps at least its
@@ -1139,6 +1143,7 @@ Public Class FrmArticuloEnVentas
                     resumenCliente.Agregar(fac, grupo.First().Factura)
                     ' NC guardada: sus artículos salen de la lista.
                     paraDevolver.RemoveAll(Function(x) x.Factura.id = grupo.Key)
+                    bsDevolver.ResetBindings(False)
                 ElseIf i < grupos.Count - 1 AndAlso
                     MessageBox.Show(String.Format(
                         "No se guardó la NC de la factura {0}. ¿Seguir con la próxima ({1} pendiente(s))?",

@@ -184,17 +184,24 @@ Public Class PantallaTests
         Dim lineaVieja As Integer = Linea(vieja, p, 2, 100)
         OrdenEntrega(lineaVieja, entregada:=False)
         Linea(Venta("H-2", Date.Today.AddDays(-2)), p, 1, 80)
+        Linea(Venta("H-3", Date.Today.AddDays(-1)), p, 1, 90)
+        Dim filasAlPreguntar As Integer
         EnPantalla(
             Sub(frm)
                 Buscar(frm, "ropero")
                 Responder(Escribir("2"))
-                Elegir(Ctl(Of DataGridView)(frm, "dgvResultado"), 0, 1)
+                Elegir(Ctl(Of DataGridView)(frm, "dgvResultado"), 0, 1, 2)
                 Clic(frm, "btnAgregar")
                 dialogos.Clear()
-                Responder(Si, No, Si, Si, No)
+                ' H-3 se guarda y sale de la grilla antes de que se pregunte por H-2.
+                Responder(Si, Si, Sub(f)
+                                      filasAlPreguntar = Ctl(Of DataGridView)(frm, "dgvDevolver").RowCount
+                                      f.DialogResult = DialogResult.No
+                                  End Sub, Si, Si, No)
                 Clic(frm, "btnHacerNC")
-                Assert.Equal({"Orden de entrega pendiente", "Nota de crédito", "NC por devolución", "Nota de crédito", "Resumen de devolución"}, dialogos.Select(Function(d) d.Split(":"c)(0)))
-                Assert.Equal(1, frm.NotasCreditoGuardadas)
+                Assert.Equal({"Orden de entrega pendiente", "Nota de crédito", "Nota de crédito", "NC por devolución", "Nota de crédito", "Resumen de devolución"}, dialogos.Select(Function(d) d.Split(":"c)(0)))
+                Assert.Equal(2, filasAlPreguntar)
+                Assert.Equal(2, frm.NotasCreditoGuardadas)
                 Assert.Equal("H-2", Devolver(frm).Single().FacturaNro)
                 Buscar(frm, "ropero")
                 Dim h1 = Filas(Of ClsDisponibleDevolucion.ArticuloEnFactura)(frm, "dgvResultado").Single(Function(a) a.FacturaNro = "H-1")

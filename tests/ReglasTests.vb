@@ -177,6 +177,10 @@ Public Class ReglasTests
         Assert.Equal({"Banco 1 30", "Silla 3 270", "Promoción: Promo 0 -15"}, nota.Renglones.Select(Function(x) String.Join(" ", x.Descripcion, x.Cantidad.ToString("0"), x.Importe.ToString("0"))))
         Assert.Equal(285D, nota.Total)
         Assert.Equal("F-1", nota.NroFactura)
+        Dim negativa As Integer = Venta("0001-2", Date.Today, tipo:="NC")
+        Linea(negativa, p, -3, 10, bonificacion:=5)
+        resumen.Agregar(factura.GetById(negativa), Nothing)
+        Assert.Equal(25D, resumen.NCs(1).Renglones.Single().Importe)
     End Sub
 
     <Fact>
