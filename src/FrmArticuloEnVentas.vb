@@ -1016,7 +1016,7 @@ Public Class FrmArticuloEnVentas
             Dim elegido = destino
             AddHandler item.Click, Sub() PasarAFactura(origen, elegido)
         Next
-        ' Once closed (and its click handled) the menu is released.
+        ' Once closed, the menu is released after the closing message, not inside its own Closed event.
         AddHandler menu.Closed, Sub() BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
         menu.Show(btnCambiarFactura, New Point(0, btnCambiarFactura.Height))
     End Sub
