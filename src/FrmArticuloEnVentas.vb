@@ -13,7 +13,7 @@ Imports modFunciones
 Public Class FrmArticuloEnVentas
     ' Cliente elegido y si se trae CONCILIADO (True) o PRUEBA (False).
     Private ReadOnly clienteElegido As cliente
-    Private ReadOnly Cls As New ClsDisponibleDevolucion
+    Private ReadOnly ventas As New ClsDisponibleDevolucion
 
     Private cargado As Boolean = False
     Private ultimaBusqueda As String = ""
@@ -329,19 +329,19 @@ Public Class FrmArticuloEnVentas
         Dim sw = Stopwatch.StartNew()
         Cursor = Cursors.WaitCursor
         lblEstado.Text = "Cargando las ventas del cliente..."
-        ' This is painted now because Cls.Cargar holds the UI thread until it returns.
+        ' This is painted now because ventas.Cargar holds the UI thread until it returns.
         lblEstado.Refresh()
         Try
-            Cls.Cargar(clienteElegido, rbConciliado.Checked, dtpDesde.Value.Date,
-                       AddressOf MostrarProgreso)
+            ventas.Cargar(clienteElegido, rbConciliado.Checked, dtpDesde.Value.Date,
+                          AddressOf MostrarProgreso)
             ' cargado and the loaded filters are set only after Cargar succeeds. On an exception
             ' cargado goes False, and the next search loads again.
             cargado = True
             conciliadoCargado = rbConciliado.Checked
             desdeCargado = dtpDesde.Value
             ' Lines with zero or negative Disponible are left out of the count.
-            Dim unidades = Cls.Lineas.Where(Function(x) x.Disponible > 0).Sum(Function(x) x.Disponible)
-            lblEstado.Text = $"{Cls.Facturas.Count} ventas {If(rbConciliado.Checked, "CONCILIADO", "PRUEBA")} " &
+            Dim unidades = ventas.Lineas.Where(Function(x) x.Disponible > 0).Sum(Function(x) x.Disponible)
+            lblEstado.Text = $"{ventas.Facturas.Count} ventas {If(rbConciliado.Checked, "CONCILIADO", "PRUEBA")} " &
                              $"desde el {dtpDesde.Value.Date:d}: {unidades} unidades disponibles para " &
                              $"devolver ({sw.Elapsed.TotalSeconds:0.0} seg)."
             If prioridad <> ClsDisponibleDevolucion.PrioridadFactura.Elegir Then
@@ -377,7 +377,7 @@ Public Class FrmArticuloEnVentas
         Dim reemplazo As New List(Of ClsDisponibleDevolucion.ArticuloEnFactura)
         Dim quitados = 0
         For Each anterior In paraDevolver
-            Dim actual = Cls.DisponiblesDe(anterior.Clave)
+            Dim actual = ventas.DisponiblesDe(anterior.Clave)
             ' When DisponiblesDe gives Nothing, the row is dropped and counted for the notice at
             ' the end.
             If actual Is Nothing Then
@@ -433,7 +433,7 @@ Public Class FrmArticuloEnVentas
     ' se agrega solo); False cuando viene de recargar las ventas y solo se refresca.
     Private Sub MostrarResultado(texto As String, agregarSiEsUnaUnidad As Boolean)
         ultimaBusqueda = If(texto, "").Trim()
-        Dim lineas = Cls.Buscar(ultimaBusqueda)
+        Dim lineas = ventas.Buscar(ultimaBusqueda)
         Dim resultado = ClsDisponibleDevolucion.Agrupar(lineas)
         dgvResultado.DataSource = resultado
 
@@ -473,7 +473,7 @@ Public Class FrmArticuloEnVentas
                 Avisar("La unidad " & idUnidad & " no se puede devolver: " & lineas(0).MotivoTexto & ".")
             End If
         ElseIf agregarSiEsUnaUnidad AndAlso prioridad <> ClsDisponibleDevolucion.PrioridadFactura.Elegir AndAlso
-           Cls.EsCodigo(ultimaBusqueda) Then
+           ventas.EsCodigo(ultimaBusqueda) Then
             ' Un código: va solo a la factura que toca según la prioridad configurada.
             AgregarPorCodigo(ultimaBusqueda)
         End If
@@ -487,7 +487,7 @@ Public Class FrmArticuloEnVentas
     Private Sub AgregarPorCodigo(codigo As String)
         ' The callback reports how many units of each Clave are already listed, 0 when none, and
         ' the ids of invoices already in the list go along with it.
-        Dim eleccion = Cls.ElegirFacturaPorCodigo(
+        Dim eleccion = ventas.ElegirFacturaPorCodigo(
             codigo, prioridad,
             Function(clave)
                 Dim n = EnLista(clave)
@@ -498,7 +498,7 @@ Public Class FrmArticuloEnVentas
         ' Nothing means no invoice was chosen. HayDisponiblesDeCodigo only selects which message
         ' is shown.
         If eleccion Is Nothing Then
-            If Cls.HayDisponiblesDeCodigo(codigo) Then
+            If ventas.HayDisponiblesDeCodigo(codigo) Then
                 Avisar("Ya están en la lista todas las unidades disponibles de " & codigo & ".",
                        emergente:=True)
             Else
@@ -510,7 +510,7 @@ Public Class FrmArticuloEnVentas
 
         Dim fila = EnLista(eleccion.Clave)
         If fila Is Nothing Then
-            fila = Cls.DisponiblesDe(eleccion.Clave)
+            fila = ventas.DisponiblesDe(eleccion.Clave)
             If fila Is Nothing Then Return
             ' A code scan adds one unit without the quantity dialog. A later scan of the same code
             ' may add one more to this row.
@@ -736,7 +736,7 @@ Public Class FrmArticuloEnVentas
             Return False
         End If
         ' Se vuelve a pedir la versión actual del artículo y recién ahí se elige la cantidad.
-        Dim actual = Cls.DisponiblesDe(fila.Clave)
+        Dim actual = ventas.DisponiblesDe(fila.Clave)
         If actual Is Nothing Then Return False
         Dim cant = PreguntarCantidad(actual)
         If cant <= 0 Then Return False
@@ -753,7 +753,7 @@ Public Class FrmArticuloEnVentas
         Dim fila = EnLista(lv.Clave)
         If fila Is Nothing Then
             ' Primera unidad de esa compra: se agrega la fila con una unidad.
-            fila = Cls.DisponiblesDe(lv.Clave)
+            fila = ventas.DisponiblesDe(lv.Clave)
             If fila Is Nothing Then Return
             fila.Escaneadas.Add(lv.ProductoStkId)
             fila.CantidadADevolver = 1
@@ -931,7 +931,7 @@ Public Class FrmArticuloEnVentas
     ''' baja y crédito a favor.
     ''' </summary>
     Private Sub RefrescarCuadroNC()
-        Dim resumen = Cls.ResumirNC(paraDevolver)
+        Dim resumen = ventas.ResumirNC(paraDevolver)
         dgvNC.DataSource = resumen
         ' Nothing is selected after rebinding, so only a click marks rows in "Para devolver".
         dgvNC.ClearSelection()
@@ -1001,7 +1001,7 @@ Public Class FrmArticuloEnVentas
                    " y no se pueden pasar a otra.")
             Return
         End If
-        Dim otras = Cls.OtrasFacturasDe(origen, AddressOf CantidadEnLista)
+        Dim otras = ventas.OtrasFacturasDe(origen, AddressOf CantidadEnLista)
         If otras.Count = 0 Then
             Avisar(origen.Descripcion & " no tiene unidades libres en otras facturas de las ventas cargadas.")
             Return
@@ -1024,7 +1024,7 @@ Public Class FrmArticuloEnVentas
     Private Sub PasarAFactura(origen As ClsDisponibleDevolucion.ArticuloEnFactura,
                               destino As ClsDisponibleDevolucion.ArticuloEnFactura)
         Dim f = EnLista(destino.Clave)
-        If f Is Nothing Then f = Cls.DisponiblesDe(destino.Clave)
+        If f Is Nothing Then f = ventas.DisponiblesDe(destino.Clave)
         If f Is Nothing Then Return
         ' Destination units already in the list are subtracted, so the move cannot push the
         ' destination above its Disponible. Example: the destination has 4 available with 1
