@@ -476,16 +476,16 @@ Public Class ClsDisponibleDevolucion
                 deudaConInteres += f.lst_FacturaImpuesto.FindAll(Function(x) x.EstadoFila <> "D").Sum(Function(x) Math.Abs(x.vAdicImporteFinanciado))
                 ' Se descuenta lo financiado de los impuestos de las NC en que
                 ' ya entraron renglones de esta factura.
-                Dim yaDevueltasTarjeta As New List(Of factura)
+                Dim ncsAnteriores As New List(Of factura)
                 ' Each NC is collected once, even if several lines of this invoice went into it,
                 ' so its taxes are subtracted only once.
                 For Each l As factura_linea In f.lst_FacturaLinea.Where(Function(x) x.lst_CredDeb.Any())
                     For Each cd As cred_deb In l.lst_CredDeb
-                        If Not yaDevueltasTarjeta.Exists(Function(x) x.id = cd.Cred_Deb_Linea.Factura.id) Then yaDevueltasTarjeta.Add(cd.Cred_Deb_Linea.Factura)
+                        If Not ncsAnteriores.Exists(Function(x) x.id = cd.Cred_Deb_Linea.Factura.id) Then ncsAnteriores.Add(cd.Cred_Deb_Linea.Factura)
                     Next
                 Next
                 dato.TotalSinDevolver = deudaConInteres _
-                - yaDevueltasTarjeta.Sum(Function(x) x.lst_FacturaImpuesto.Sum(Function(i) Math.Abs(i.vAdicImporteFinanciado)))
+                - ncsAnteriores.Sum(Function(x) x.lst_FacturaImpuesto.Sum(Function(i) Math.Abs(i.vAdicImporteFinanciado)))
             End If
         Catch
             dato.TieneCtaCte = False
@@ -667,10 +667,10 @@ Public Class ClsDisponibleDevolucion
                 _porProductoStk(vendida.Linea.producto_stk_id).Add(vendida)
             End If
             ' Por código del producto.
-            Dim codigox As String = vendida.Codigo
-            If codigox <> "" Then
-                If Not _porCodigo.ContainsKey(codigox) Then _porCodigo(codigox) = New List(Of LineaVendida)
-                _porCodigo(codigox).Add(vendida)
+            Dim codigo As String = vendida.Codigo
+            If codigo <> "" Then
+                If Not _porCodigo.ContainsKey(codigo) Then _porCodigo(codigo) = New List(Of LineaVendida)
+                _porCodigo(codigo).Add(vendida)
             End If
         Next
     End Sub
@@ -684,11 +684,11 @@ Public Class ClsDisponibleDevolucion
         texto = texto.Trim()
         If texto = "" Then Return encontradas
 
-        Dim xid As Integer
+        Dim idUnidad As Integer
         Dim linea As List(Of LineaVendida) = Nothing
         ' Numeric text is tried first as a stock-unit id. Only if no unit has that id is it tried
         ' as a product code.
-        If Integer.TryParse(texto, xid) AndAlso xid > 0 AndAlso _porProductoStk.TryGetValue(xid, linea) Then
+        If Integer.TryParse(texto, idUnidad) AndAlso idUnidad > 0 AndAlso _porProductoStk.TryGetValue(idUnidad, linea) Then
             encontradas.AddRange(linea)
         ElseIf _porCodigo.TryGetValue(texto, linea) Then
             encontradas.AddRange(linea)
