@@ -613,8 +613,8 @@ Public Class ClsDisponibleDevolucion
                 Dim cantidadRestante As Integer = cfv.CantidadParaDevolver(l, True, motivo)
                 ' Negative results are kept as 0.
                 vendida.Disponible = If(cantidadRestante > 0, cantidadRestante, 0)
-                ' An unavailable line that comes back with reason 0 is reported as SinCantidad.
-                vendida.Motivo = If(vendida.Disponible > 0, ClsFacturaVta.MotivoNoDevolucion.Ninguno, If(motivo = 0, ClsFacturaVta.MotivoNoDevolucion.SinCantidad, motivo))
+                ' An unavailable line that comes back with reason Ninguno is reported as SinCantidad.
+                vendida.Motivo = If(vendida.Disponible > 0, ClsFacturaVta.MotivoNoDevolucion.Ninguno, If(motivo = ClsFacturaVta.MotivoNoDevolucion.Ninguno, ClsFacturaVta.MotivoNoDevolucion.SinCantidad, motivo))
                 ' Una orden de entrega posterior sin entregar.
                 vendida.ConOrdenEntregaPendiente = vendida.Disponible > 0 AndAlso l.vTieneEntregaPosterior
                 _lineas.Add(vendida)
