@@ -714,7 +714,7 @@ Public Class FrmArticuloEnVentas
         Using frm As New FrmIngresar(
             $"{articulo.Descripcion}{vbCrLf}Factura {articulo.FacturaNro}: se pueden devolver {articulo.Disponible} unidades. " &
             "¿Cuántas devuelve?",
-            "Cantidad", articulo.Disponible.ToString(), "I"c, CDec(articulo.Disponible), True, False)
+            "Cantidad", articulo.Disponible.ToString(), "I"c, articulo.Disponible, True, False)
             ClsEstilo.AplicarEstilo(frm, ClsVariablesSesion.Instancia)
             If frm.ShowDialog(Me) <> DialogResult.OK Then Return 0
             Return Math.Max(0, Math.Min(CInt(frm.Tag), articulo.Disponible))
@@ -1013,8 +1013,7 @@ Public Class FrmArticuloEnVentas
             Dim item = menu.Items.Add(
                 $"Factura {destino.FacturaNro} del {destino.FacturaFecha:d} · {destino.PrecioUnitario:C2} c/u · " &
                 $"{disponible} libre(s){If(yaEnLista, "  (ya está en la tanda)", "")}")
-            Dim elegido = destino
-            AddHandler item.Click, Sub() PasarAFactura(origen, elegido)
+            AddHandler item.Click, Sub() PasarAFactura(origen, destino)
         Next
         ' Once closed, the menu is released after the closing message, not inside its own Closed event.
         AddHandler menu.Closed, Sub() BeginInvoke(New MethodInvoker(AddressOf menu.Dispose))
@@ -1037,7 +1036,7 @@ Public Class FrmArticuloEnVentas
             Using frm As New FrmIngresar(
                 $"{origen.Descripcion}{vbCrLf}Se pueden pasar hasta {cant} unidad(es) de la factura " &
                 $"{origen.FacturaNro} a la {f.FacturaNro}. ¿Cuántas?",
-                "Pasar a otra factura", cant.ToString(), "I"c, CDec(cant), True, False)
+                "Pasar a otra factura", cant.ToString(), "I"c, cant, True, False)
                 ClsEstilo.AplicarEstilo(frm, ClsVariablesSesion.Instancia)
                 If frm.ShowDialog(Me) <> DialogResult.OK Then Return
                 cant = Math.Max(0, Math.Min(CInt(frm.Tag), cant))
